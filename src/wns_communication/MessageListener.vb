@@ -149,7 +149,7 @@ Public NotInheritable Class MessageListener
     ''' recipients from it.
     ''' </summary>
     Private Shared Sub ConsumerOnReceived(sender As Object, ea As BasicDeliverEventArgs)
-        Dim body As Byte() = ea.Body
+        Dim body As Byte() = ea.Body.ToArray()
         Dim routingKey As String = ea.RoutingKey
         Dim message As String = Encoding.UTF8.GetString(body)
 

@@ -80,20 +80,19 @@ Public Class classConnection
     End Function
 
     ''' <summary>
-    ''' Runs a statement and gives the number of rows it touched, -1 when it fails.
+    ''' Runs a statement.
     ''' </summary>
-    Public Function ExecuteQry(ByVal sql As String, ByVal closeConnection As Boolean, ByVal trans As DbTransaction, ByVal timeout As Integer) As Integer
+    Public Sub ExecuteQry(ByVal sql As String, ByVal closeConnection As Boolean, ByVal trans As DbTransaction, ByVal timeout As Integer)
         Dim cmd As DbCommand = Nothing
         Try
             cmd = CreateCommand(sql, trans, timeout)
-            Return cmd.ExecuteNonQuery()
+            cmd.ExecuteNonQuery()
         Catch ex As Exception
             log.Error(ex.Message & " : " & sql)
-            Return -1
         Finally
             CloseCommand(cmd, closeConnection)
         End Try
-    End Function
+    End Sub
 
     ''' <summary>
     ''' Calls the procedure with the input values and writes its output values back into outputs.

@@ -16,7 +16,7 @@ CREATE TABLE finja_txn_dtl (ftd_txncode varchar(100), ftd_status varchar(50), ft
 CREATE TABLE alert_product_notify (apn_message text, apn_submit_time timestamp, apn_status char(1), apn_db_name varchar(100));
 
 -- Enables or disables an add-on; @RESULT is "status##message", status 1 for success.
-CREATE FUNCTION sp_enable_addon(addon_code varchar, enablestate varchar, OUT result varchar) LANGUAGE sql AS $$
-  SELECT CASE WHEN enablestate IN ('0', '1') THEN '1##Add-on ' || addon_code || ' set to ' || enablestate
-              ELSE '0##Invalid state ' || coalesce(enablestate, '') END
+CREATE FUNCTION sp_enable_addon("ADDON_CODE" varchar, "ENABLESTATE" varchar, OUT "RESULT" varchar) LANGUAGE sql AS $$
+  SELECT CASE WHEN "ENABLESTATE" IN ('0', '1') THEN '1##Add-on ' || "ADDON_CODE" || ' set to ' || "ENABLESTATE"
+              ELSE '0##Invalid state ' || coalesce("ENABLESTATE", '') END
 $$;

@@ -1,6 +1,6 @@
 ' Stand-in for the vendor cloud server (GFTSERVER, port 8090) and the shop's local services: the
 ' GoSecure listener (8778), NetTrade (6565) and WebReporter (8482). It records each request as one
-' JSON line (method, port, path, body) in the file named by its first argument. The cloud's answers
+' JSON line (method, url, body) in the file named by its first argument. The cloud's answers
 ' come from the request and cloud-data.json beside it; the local services answer 200. The purpose
 ' connectplusToken, which grants a paid add-on, is always refused.
 Imports System.IO
@@ -24,8 +24,7 @@ Module CloudServer
             Using reader As New StreamReader(context.Request.InputStream)
                 body = reader.ReadToEnd()
             End Using
-            Dim record As New JObject(New JProperty("method", context.Request.HttpMethod), New JProperty("port", context.Request.Url.Port),
-                                      New JProperty("path", context.Request.Url.PathAndQuery), New JProperty("body", body))
+            Dim record As New JObject(New JProperty("method", context.Request.HttpMethod), New JProperty("url", context.Request.Url.ToString()), New JProperty("body", body))
             File.AppendAllText(args(0), record.ToString(Formatting.None) & vbLf)
             Dim answer As String = ""
             Try

@@ -246,7 +246,6 @@ Public Class classShow_Message
                         ' the same version add no duplicate rows.
                         If conobj.GetValueFromTbl("SELECT COUNT(*) FROM  SOLBENIA_PATCH_HISTORY WHERE GPH_VERSIONNO = '" & Replace(latestversion, "'", "''") & "'", True, Nothing, 30) = 0 Then
                             conobj.ExecuteQry("insert into SOLBENIA_patch_history(GPH_VersionNo,GPH_downloadlink,GPH_releasenoteslink,GPH_status) values ('" & Replace(latestversion, "'", "''") & "','" & Replace(downloadlink, "'", "''") & "','" & Replace(relnotes, "'", "''") & "','P')", True, Nothing, 30000)
-                            conobj = Nothing
                         End If
                     End If
                 End If

@@ -93,8 +93,9 @@ Public NotInheritable Class MessageListener
         Try
             Dim body = Encoding.UTF8.GetBytes(message)
             ' Publishes on the shared channel, so Start must have succeeded first. A missing or
-            ' closed channel only logs the error.
+            ' closed channel only logs the error and gives False.
             _channel.BasicPublish("direct_logs", routingkey, Nothing, body)
+            Return True
 
 
         Catch ex As Exception
@@ -345,10 +346,10 @@ Public NotInheritable Class MessageListener
 
                 If _routerkey.Contains("/roles/") Then
                     Dim rolename As String
-                    ' Split keeps the captured group, so "/customers/42/roles/Manager" gives "",
-                    ' "Manager", "". Each non-blank piece is used as a name, so a key that does
-                    ' not match the pattern is looked up as a whole string.
-                    Dim spliter = "\/customers\/[0-9]+\/roles\/([A-Za-z]+)"
+                    ' Split keeps the captured group, so "/customers/42/roles/Manager" and
+                    ' "/roles/Manager" give "", "Manager", "". Each non-blank piece is used as a
+                    ' name, so a key that does not match the pattern is looked up as a whole string.
+                    Dim spliter = "(?:\/customers\/[0-9]+)?\/roles\/(.+)"
                     Dim str As String() = System.Text.RegularExpressions.Regex.Split(_routerkey, spliter)
 
                     For Each s As String In str
@@ -365,7 +366,7 @@ Public NotInheritable Class MessageListener
                 End If
                 If _routerkey.Contains("/users/") Then
                     Dim username As String
-                    Dim spliter = "\/customers\/[0-9]+\/users\/([A-Za-z]+)"
+                    Dim spliter = "\/customers\/[0-9]+\/users\/(.+)"
                     Dim str As String() = System.Text.RegularExpressions.Regex.Split(_routerkey, spliter)
 
                     For Each s As String In str

@@ -2,11 +2,12 @@
 # Starts on this machine what the client talks to, installing from Debian what is missing:
 # PostgreSQL with the shop database (behind the SQL Server stand-in), RabbitMQ with the QA
 # broker's user, the cloud and local-services stand-in, and the launched-program stand-in laid out
-# under the application path. It builds the solution first. Running it again resets the database.
+# under the application path. It builds the solution. The database is made once, from the schema.
 set -euo pipefail
 cd "$(dirname "$0")"
 WNS=/var/lib/wns
 PG=/usr/lib/postgresql/15/bin
+export PGOPTIONS="-c client_min_messages=warning"
 
 need=()
 command -v mono >/dev/null || need+=(mono-devel)
@@ -27,9 +28,11 @@ if [ ! -f $WNS/pg/PG_VERSION ]; then
 fi
 runuser -u postgres -- $PG/pg_ctl -D $WNS/pg status >/dev/null ||
   runuser -u postgres -- $PG/pg_ctl -D $WNS/pg -l $WNS/pg/server.log -o "-h 127.0.0.1 -k /tmp" -w start >/dev/null
-psql -q -h 127.0.0.1 -U postgres -c "DROP DATABASE IF EXISTS rpos7 WITH (FORCE)" \
-  -c "DROP ROLE IF EXISTS wns" -c "CREATE ROLE wns LOGIN PASSWORD 'wns_local'" -c "CREATE DATABASE rpos7 OWNER wns"
-psql -q -h 127.0.0.1 -U wns -d rpos7 -v ON_ERROR_STOP=1 -f src/schema.sql -f stubs/SqlServerStandIn/standin.sql
+if ! psql -h 127.0.0.1 -U postgres -Atc "SELECT 1 FROM pg_database WHERE datname='rpos7'" | grep -q 1; then
+  psql -q -h 127.0.0.1 -U postgres -c "DROP ROLE IF EXISTS wns" -c "CREATE ROLE wns LOGIN PASSWORD 'wns_local'" -c "CREATE DATABASE rpos7 OWNER wns"
+  psql -q -h 127.0.0.1 -U wns -d rpos7 -v ON_ERROR_STOP=1 -f src/schema.sql
+fi
+psql -q -h 127.0.0.1 -U wns -d rpos7 -v ON_ERROR_STOP=1 -f stubs/SqlServerStandIn/standin.sql
 
 # RabbitMQ: user client with the QA password constant as MessageListener writes it.
 if ! rabbitmqctl -q status >/dev/null 2>&1; then
@@ -39,7 +42,7 @@ fi
 rabbitmqctl -q add_user client '<QA_SERVER_PASSWORD>' 2>/dev/null || rabbitmqctl -q change_password client '<QA_SERVER_PASSWORD>'
 rabbitmqctl -q set_permissions -p / client '.*' '.*' '.*'
 
-dotnet build -v q -nologo -clp:ErrorsOnly wnscommunication.slnx
+dotnet build -v q -nologo -clp:ErrorsOnly wnscommunication.slnx >/dev/null || dotnet build -v q -nologo -clp:ErrorsOnly wnscommunication.slnx
 
 # The cloud and local-services stand-in, recording requests in $WNS/requests.log.
 if ! curl -s -o /dev/null http://localhost:8778/; then

@@ -42,7 +42,7 @@ fi
 rabbitmqctl -q add_user client '<QA_SERVER_PASSWORD>' 2>/dev/null || rabbitmqctl -q change_password client '<QA_SERVER_PASSWORD>'
 rabbitmqctl -q set_permissions -p / client '.*' '.*' '.*'
 
-dotnet build -v q -nologo -clp:ErrorsOnly wnscommunication.slnx >/dev/null || dotnet build -v q -nologo -clp:ErrorsOnly wnscommunication.slnx
+dotnet build -v q -nologo -clp:ErrorsOnly wnscommunication.slnx
 
 # The cloud and local-services stand-in, recording requests in $WNS/requests.log.
 if ! curl -s -o /dev/null http://localhost:8778/; then

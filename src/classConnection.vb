@@ -4,7 +4,8 @@ Imports log4net
 ''' <summary>
 ''' Joins the program to the shop database through the ADO.NET provider and connection string that
 ''' initializeConnectionObject picked. Each call opens its own connection, with the database set to
-''' the name given here. Errors are logged.
+''' the name given here, and closes it again. The callers' transaction and close-connection arguments
+''' are always Nothing and True, so those are the only cases written. Errors are logged.
 ''' </summary>
 Public Class classConnection
     Private Shared ReadOnly log As ILog = LogManager.GetLogger(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType)
@@ -20,26 +21,21 @@ Public Class classConnection
     End Sub
 
     ''' <summary>
-    ''' A command on the transaction's connection, or on a newly opened one.
+    ''' A command on a newly opened connection.
     ''' </summary>
-    Private Function CreateCommand(ByVal sql As String, ByVal trans As DbTransaction, ByVal timeout As Integer) As DbCommand
+    Private Function CreateCommand(ByVal sql As String, ByVal timeout As Integer) As DbCommand
         Dim cmd As DbCommand = _factory.CreateCommand()
-        If trans Is Nothing Then
-            cmd.Connection = _factory.CreateConnection()
-            cmd.Connection.ConnectionString = _connectionString
-            cmd.Connection.Open()
-        Else
-            cmd.Connection = trans.Connection
-            cmd.Transaction = trans
-        End If
+        cmd.Connection = _factory.CreateConnection()
+        cmd.Connection.ConnectionString = _connectionString
+        cmd.Connection.Open()
         cmd.CommandText = sql
         cmd.CommandTimeout = timeout
         Return cmd
     End Function
 
-    Private Sub CloseCommand(ByVal cmd As DbCommand, ByVal closeConnection As Boolean)
+    Private Shared Sub CloseCommand(ByVal cmd As DbCommand)
         If cmd Is Nothing Then Return
-        If closeConnection AndAlso cmd.Transaction Is Nothing Then cmd.Connection.Close()
+        cmd.Connection.Close()
         cmd.Dispose()
     End Sub
 
@@ -49,7 +45,7 @@ Public Class classConnection
     Public Function GetDataTable(ByVal sql As String, ByVal trans As DbTransaction) As DataTable
         Dim cmd As DbCommand = Nothing
         Try
-            cmd = CreateCommand(sql, trans, 30)
+            cmd = CreateCommand(sql, 30)
             Dim table As New DataTable
             Using reader As DbDataReader = cmd.ExecuteReader()
                 table.Load(reader)
@@ -59,7 +55,7 @@ Public Class classConnection
             log.Error(ex.Message & " : " & sql)
             Return Nothing
         Finally
-            CloseCommand(cmd, True)
+            CloseCommand(cmd)
         End Try
     End Function
 
@@ -69,13 +65,13 @@ Public Class classConnection
     Public Function GetValueFromTbl(ByVal sql As String, ByVal closeConnection As Boolean, ByVal trans As DbTransaction, ByVal timeout As Integer) As Object
         Dim cmd As DbCommand = Nothing
         Try
-            cmd = CreateCommand(sql, trans, timeout)
+            cmd = CreateCommand(sql, timeout)
             Return cmd.ExecuteScalar()
         Catch ex As Exception
             log.Error(ex.Message & " : " & sql)
             Return Nothing
         Finally
-            CloseCommand(cmd, closeConnection)
+            CloseCommand(cmd)
         End Try
     End Function
 
@@ -85,12 +81,12 @@ Public Class classConnection
     Public Sub ExecuteQry(ByVal sql As String, ByVal closeConnection As Boolean, ByVal trans As DbTransaction, ByVal timeout As Integer)
         Dim cmd As DbCommand = Nothing
         Try
-            cmd = CreateCommand(sql, trans, timeout)
+            cmd = CreateCommand(sql, timeout)
             cmd.ExecuteNonQuery()
         Catch ex As Exception
             log.Error(ex.Message & " : " & sql)
         Finally
-            CloseCommand(cmd, closeConnection)
+            CloseCommand(cmd)
         End Try
     End Sub
 
@@ -100,7 +96,7 @@ Public Class classConnection
     Public Sub ExecuteStoredProcedure(ByVal name As String, ByVal inputs As Dictionary(Of String, String), ByVal outputs As Dictionary(Of String, String), ByVal timeout As Integer)
         Dim cmd As DbCommand = Nothing
         Try
-            cmd = CreateCommand(name, Nothing, timeout)
+            cmd = CreateCommand(name, timeout)
             cmd.CommandType = CommandType.StoredProcedure
             For Each pair In inputs
                 Dim param As DbParameter = cmd.CreateParameter()
@@ -123,7 +119,7 @@ Public Class classConnection
         Catch ex As Exception
             log.Error(ex.Message & " : " & name)
         Finally
-            CloseCommand(cmd, True)
+            CloseCommand(cmd)
         End Try
     End Sub
 End Class

@@ -26,8 +26,12 @@ if [ ! -f $WNS/pg/PG_VERSION ]; then
   install -d -o postgres $WNS/pg
   runuser -u postgres -- $PG/initdb -D $WNS/pg -A trust >/dev/null
 fi
-runuser -u postgres -- $PG/pg_ctl -D $WNS/pg status >/dev/null ||
+# A server that an earlier session left is ended, but its process may linger and keep its lock
+# files looking alive: the lock files go whenever no server answers.
+if ! $PG/pg_isready -q -h 127.0.0.1; then
+  rm -f $WNS/pg/postmaster.pid /tmp/.s.PGSQL.5432.lock
   runuser -u postgres -- $PG/pg_ctl -D $WNS/pg -l $WNS/pg/server.log -o "-h 127.0.0.1 -k /tmp" -w start >/dev/null
+fi
 if ! psql -h 127.0.0.1 -U postgres -Atc "SELECT 1 FROM pg_database WHERE datname='rpos7'" | grep -q 1; then
   psql -q -h 127.0.0.1 -U postgres -c "DROP ROLE IF EXISTS wns" -c "CREATE ROLE wns LOGIN PASSWORD 'wns_local'" -c "CREATE DATABASE rpos7 OWNER wns"
   psql -q -h 127.0.0.1 -U wns -d rpos7 -v ON_ERROR_STOP=1 -f src/schema.sql

@@ -15,8 +15,8 @@ Public Class classComunication
         Dim req As System.Net.HttpWebRequest
         Dim _response As System.Net.HttpWebResponse
         Dim datastream As Stream
-        ' ASCII encoding turns any non-ASCII character in POSTdata into "?".
-        Dim encoding As New System.Text.ASCIIEncoding
+        ' POSTdata is sent as UTF-8, so non-ASCII characters reach the server whole.
+        Dim encoding As New System.Text.UTF8Encoding
         Dim outdata() As Byte
 
         Try
@@ -41,8 +41,9 @@ Public Class classComunication
                 outdata = encoding.GetBytes(POSTdata)
                 req.ContentLength = outdata.Length
                 datastream = req.GetRequestStream
-                datastream.Write(outdata, 0, outdata.Length)
-                datastream.Close()
+                Using datastream
+                    datastream.Write(outdata, 0, outdata.Length)
+                End Using
             End If
 
             _response = DirectCast(req.GetResponse, System.Net.HttpWebResponse)
@@ -51,6 +52,9 @@ Public Class classComunication
             Return return_Result
         Catch ex As Exception
             log.Error(ex.Message)
+            ' An error status comes as a WebException that holds the response; closing it frees
+            ' the connection for later requests to the host.
+            TryCast(ex, System.Net.WebException)?.Response?.Close()
 
         Finally
             req = Nothing
@@ -69,7 +73,7 @@ Public Class classComunication
         Dim req As System.Net.HttpWebRequest
         Dim _response As System.Net.HttpWebResponse
         Dim datastream As Stream
-        Dim encoding As New System.Text.ASCIIEncoding
+        Dim encoding As New System.Text.UTF8Encoding
         Dim outdata() As Byte
 
         Try
@@ -89,8 +93,9 @@ Public Class classComunication
                 outdata = encoding.GetBytes(POSTdata)
                 req.ContentLength = outdata.Length
                 datastream = req.GetRequestStream
-                datastream.Write(outdata, 0, outdata.Length)
-                datastream.Close()
+                Using datastream
+                    datastream.Write(outdata, 0, outdata.Length)
+                End Using
             End If
 
             _response = DirectCast(req.GetResponse, System.Net.HttpWebResponse)
@@ -99,6 +104,9 @@ Public Class classComunication
             Return return_Result
         Catch ex As Exception
             log.Error(ex.Message)
+            ' An error status comes as a WebException that holds the response; closing it frees
+            ' the connection for later requests to the host.
+            TryCast(ex, System.Net.WebException)?.Response?.Close()
 
         Finally
             req = Nothing

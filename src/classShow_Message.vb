@@ -72,14 +72,14 @@ Public Class classShow_Message
             Else
                 ' Order per row is: run the action, show the toast, mark as shown. Both calls
                 ' catch and log their own errors, so a row is marked shown even if its action or
-                ' toast failed. A failure outside them, such as a null PNL_OTHERS, ends the loop
-                ' and leaves the remaining rows as 'N' for the next run.
+                ' toast failed. A null PNL_OTHERS is handed on as empty text. A failure outside
+                ' them ends the loop and leaves the remaining rows as 'N' for the next run.
                 For row_count As Integer = 0 To dt.Rows.Count - 1
 
-                    Dim _otherinfo As String = dt.Rows(row_count)("PNL_OTHERS")
+                    Dim _otherinfo As String = dt.Rows(row_count)("PNL_OTHERS").ToString
 
                     Call performAction(dt.Rows(row_count)("PNL_TYPE").ToString, _otherinfo)
-                    Call showalert(dt.Rows(row_count)("PNL_MESSAGE"), dt.Rows(row_count)("PNL_TITLE"), dt.Rows(row_count)("PNL_OTHERS"), dt.Rows(row_count)("PNL_CONTENT_TYPE"))
+                    Call showalert(dt.Rows(row_count)("PNL_MESSAGE"), dt.Rows(row_count)("PNL_TITLE"), _otherinfo, dt.Rows(row_count)("PNL_CONTENT_TYPE"))
                     ' The update uses PNLU_ID, so only this user's copy of the notification is
                     ' flagged.
                     conobj.ExecuteQry("UPDATE PUSH_NOTIFY_LIST_USERWISE SET PNLU_SHOWN_STS='Y' WHERE PNLU_ID = " & dt.Rows(row_count)("PNLU_ID"), True, Nothing, 30000)
@@ -343,9 +343,9 @@ Public Class classShow_Message
         Call initializeConnectionObject(_solbenia_prductName)
         conobj = New classConnection(CStr(getLocalData("DBName", "LOCAL")))
         If _solbenia_prductName.Contains("DE") Then
-            ' The DE variant also fills APN_DB_NAME. Both variants queue the message with status
-            ' 'P'.
-            conobj.ExecuteQry("insert into alert_product_notify(apn_message,apn_submit_time,apn_status,APN_DB_NAME) values('" & msg & "',getdate(),'P','Raymedi1_2017_2018')", True, Nothing, 30000)
+            ' The DE variant also fills APN_DB_NAME with the configured database name. Both
+            ' variants queue the message with status 'P'.
+            conobj.ExecuteQry("insert into alert_product_notify(apn_message,apn_submit_time,apn_status,APN_DB_NAME) values('" & msg & "',getdate(),'P','" & Replace(CStr(getLocalData("DBName", "LOCAL")), "'", "''") & "')", True, Nothing, 30000)
             Exit Sub
         End If
         conobj.ExecuteQry("insert into alert_product_notify(apn_message,apn_submit_time,apn_status) values('" & msg & "',getdate(),'P')", True, Nothing, 30000)
@@ -397,6 +397,8 @@ Public Class classShow_Message
             service.WaitForStatus(ServiceControllerStatus.Running, timeout)
         Catch ex As Exception
             log.Error(ex.Message)
+        Finally
+            service.Dispose()
         End Try
     End Sub
 

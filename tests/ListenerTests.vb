@@ -29,8 +29,13 @@ Public Class ListenerTests
         Call New classReceiveMessage().main()
         Using channel = Broker()
             Assert.Equal(1UI, channel.QueueDeclarePassive("42_Queue").ConsumerCount)
+            Dim logged As New log4net.Appender.MemoryAppender()
+            log4net.Config.BasicConfigurator.Configure(logged)
             MessageListener.Stop()
             Assert.Equal(0UI, channel.QueueDeclarePassive("42_Queue").ConsumerCount)
+            ' No reconnect wait follows the application's own close.
+            Threading.Thread.Sleep(500)
+            Assert.DoesNotContain(logged.GetEvents(), Function(e) e.Level >= log4net.Core.Level.Error)
         End Using
     End Sub
 

@@ -47,6 +47,14 @@ Public Class ShowMessageTests
         WaitFor(Function() Launches().Count = 1)
         Assert.EndsWith("Initializer.exe", Launches()(0)(0))
         Assert.Equal({"RPOS7,.\SOLBENIA,rpos7,wns_local,0,3"}, Launches()(0).Skip(1))
+        _solbenia_prductName = "DE"
+        Try
+            Pending("MYGST", "{}")
+            Show()
+        Finally
+            _solbenia_prductName = "RPOS7"
+        End Try
+        Assert.Equal("rpos7", Scalar("select apn_db_name from alert_product_notify where apn_db_name is not null"))
     End Sub
 
     <Fact>
@@ -72,6 +80,17 @@ Public Class ShowMessageTests
         Pending("MYGST", "{}")
         Show()
         Assert.Equal(1L, PatchRows())
+        Assert.Equal(0L, Unshown())
+        Assert.Equal(1L, Scalar("select count(*) from alert_product_notify"))
+    End Sub
+
+    <Fact>
+    Public Sub ARowWithoutOtherDataIsShownAndDoesNotBlockTheRowsAfterIt()
+        Reset()
+        Pending("NOTE", "{}")
+        Exec("update push_notify_list set pnl_others=null")
+        Pending("MYGST", "{}")
+        Show()
         Assert.Equal(0L, Unshown())
         Assert.Equal(1L, Scalar("select count(*) from alert_product_notify"))
     End Sub
@@ -105,9 +124,11 @@ Public Class ShowMessageTests
     <Fact>
     Public Sub ConnectPlusTokenIsRefused()
         Reset()
+        Exec("update med_shop_mast set msm_rad_lic_no='RAD-Ø042'")
         Pending("CONNECTPLUS_TOKEN", "{}")
         Show()
         Assert.Contains("connectplusToken", CStr(Requests().Single()("body")))
+        Assert.Contains("RADØ042RPOS7", CStr(Requests().Single()("body")))
         Assert.Equal("old", Scalar("select msm_api_token from med_shop_mast"))
         Assert.Empty(Launches())
         Assert.Equal(0L, Unshown())

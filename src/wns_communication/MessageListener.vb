@@ -71,8 +71,9 @@ Public NotInheritable Class MessageListener
 
             Dim consumer = New EventingBasicConsumer(_channel)
             AddHandler consumer.Received, AddressOf ConsumerOnReceived
-            ' A broker or network drop raises Shutdown, which starts the reconnect loop.
-            AddHandler consumer.Shutdown, Sub(sender2, e2) serverDown()
+            ' A broker or network drop raises Shutdown, which starts the reconnect loop. A close
+            ' that this application makes, as in Stop, does not.
+            AddHandler consumer.Shutdown, Sub(sender2, e2) If e2.Initiator <> ShutdownInitiator.Application Then serverDown()
 
 
             ' autoAck is on, so the broker drops a message as soon as it is delivered. A message
@@ -107,9 +108,13 @@ Public NotInheritable Class MessageListener
     Public Shared Sub [Stop]()
         Try
             ' 200 is the AMQP reply-success code. If closing the channel fails, for example
-            ' because it was never opened, the error is logged and the connection close is
-            ' skipped.
+            ' because it was never opened, the error is logged and the connection is still
+            ' closed.
             _channel.Close(200, "Goodbye")
+        Catch ex As Exception
+            log.Error(ex.Message)
+        End Try
+        Try
             _connection.Close()
         Catch ex As Exception
             log.Error(ex.Message)

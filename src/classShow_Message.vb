@@ -9,8 +9,6 @@ Public Class classShow_Message
     Public Sub main()
         Try
 
-            Dim Objget As New getGFTappData
-
             ' Application properties and the connection setup run before the connection object and
             ' server path are built, and every handler reads them.
             Call modApplicationPropertyInit_dotNet.initApplicationPrep(_solbenia_prductName)
@@ -239,7 +237,6 @@ Public Class classShow_Message
                     Dim latestversion = parseXML.ReadXmlNode(xmldoc, "LICENSE_RESPONSE/LATEST_VERSION")
                     Dim relnotes = parseXML.ReadXmlNode(xmldoc, "LICENSE_RESPONSE/RELEASE_NOTES")
                     Dim downloadlink = parseXML.ReadXmlNode(xmldoc, "LICENSE_RESPONSE/DOWNLOAD_LINK")
-                    Dim Description = parseXML.ReadXmlNode(xmldoc, "LICENSE_RESPONSE/DESCRIPTION")
 
                     If latestversion <> "" Then
                         ' A version is recorded as pending ('P') only once, so repeated pushes for
@@ -294,7 +291,6 @@ Public Class classShow_Message
                     If IswindowServiceAvilable("websync") = 0 Then
                         Dim websyncparam As String = "/VERYSILENT /PRODUCT=" & _solbenia_prductName
                         Dim websynchProcess As Process = Process.Start(rposPath & "\ConnectPlusWebSync.exe", websyncparam)
-                        Dim websynchProcessId As Integer = websynchProcess.Id
                         Do Until websynchProcess.HasExited
                             System.Threading.Thread.Sleep(100)
                         Loop

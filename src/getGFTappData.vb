@@ -3,10 +3,7 @@ Imports System.Reflection
 
 Public Class getGFTappData
     Private Shared ReadOnly log As ILog = LogManager.GetLogger(MethodBase.GetCurrentMethod().DeclaringType)
-    Private _appPath As String
 
-    Sub New()
-    End Sub
     Public Shared Function getAppPath() As String
         Try
             InitApplicationPrep(_solbenia_prductName)

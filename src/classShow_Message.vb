@@ -13,7 +13,7 @@ Public Class classShow_Message
             ' server path are built, and every handler reads them.
             Call modApplicationPropertyInit_dotNet.initApplicationPrep(_solbenia_prductName)
             Call initializeConnectionObject(_solbenia_prductName)
-            conobj = New classConnection(CStr(getLocalData("DBName", "LOCAL")))
+            conobj = New classConnection(getLocalData("DBName", "LOCAL"))
             serverpath = getLocalData("GFTSERVER", "LOCAL")
             Call PendingMessages()
 
@@ -96,7 +96,7 @@ Public Class classShow_Message
             log.Info(_Type)
             ' The match ignores case. Unknown types do nothing, but the row is still shown and
             ' marked.
-            Select Case _Type.ToUpper.ToString
+            Select Case _Type.ToUpper
                 Case "LICENSE_SYNC", "ADDON_SYNC"
                     ' The license history is cleared before Initializer runs.
                     conobj.ExecuteQry("DELETE FROM MED_LIC_HISTORY", True, Nothing, 30000)
@@ -222,7 +222,7 @@ Public Class classShow_Message
             Dim _license As New lic_info
             Call initializeConnectionObject(_solbenia_prductName)
 
-            conobj = New classConnection(CStr(getLocalData("DBName", "LOCAL")))
+            conobj = New classConnection(getLocalData("DBName", "LOCAL"))
 
             Dim XMLResp = classComunication.connectWebRequest(serverpath & "/license_module/license_automation.php?idendity=" & _license.identity & "&eidendity=" & _license.eidentity & "&version=" & _license.version & "&purpose=version_check", "GET", "", "")
 
@@ -258,7 +258,7 @@ Public Class classShow_Message
             Dim postdata As String
             Dim _license As New lic_info
             Call initializeConnectionObject(_solbenia_prductName)
-            conobj = New classConnection(CStr(getLocalData("DBName", "LOCAL")))
+            conobj = New classConnection(getLocalData("DBName", "LOCAL"))
 
             Dim _prodstr As String = ""
 
@@ -337,11 +337,11 @@ Public Class classShow_Message
     Public Sub invoke_receivegst()
         Dim msg As String = "<RECEIVECUSTOMERGST></RECEIVECUSTOMERGST>"
         Call initializeConnectionObject(_solbenia_prductName)
-        conobj = New classConnection(CStr(getLocalData("DBName", "LOCAL")))
+        conobj = New classConnection(getLocalData("DBName", "LOCAL"))
         If _solbenia_prductName.Contains("DE") Then
             ' The DE variant also fills APN_DB_NAME with the configured database name. Both
             ' variants queue the message with status 'P'.
-            conobj.ExecuteQry("insert into alert_product_notify(apn_message,apn_submit_time,apn_status,APN_DB_NAME) values('" & msg & "',getdate(),'P','" & Replace(CStr(getLocalData("DBName", "LOCAL")), "'", "''") & "')", True, Nothing, 30000)
+            conobj.ExecuteQry("insert into alert_product_notify(apn_message,apn_submit_time,apn_status,APN_DB_NAME) values('" & msg & "',getdate(),'P','" & Replace(getLocalData("DBName", "LOCAL"), "'", "''") & "')", True, Nothing, 30000)
             Exit Sub
         End If
         conobj.ExecuteQry("insert into alert_product_notify(apn_message,apn_submit_time,apn_status) values('" & msg & "',getdate(),'P')", True, Nothing, 30000)
@@ -354,13 +354,13 @@ Public Class classShow_Message
         Dim post_url As String
         Dim serverconnection As String
 
-        serverconnection = ModEncrypt.fndecript(CStr(getLocalData("instype", "LOCAL")), "YOUR_DECRYPTION_KEY")
+        serverconnection = ModEncrypt.fndecript(getLocalData("instype", "LOCAL"), "YOUR_DECRYPTION_KEY")
         ' An install type of "SERVER" means the web service runs on this machine. Otherwise the
         ' configured data source host is used.
         If serverconnection = "SERVER" Then
             post_url = "localhost"
         Else
-            post_url = ModEncrypt.fndecript(CStr(getLocalData("datasourcename", "LOCAL")), "YOUR_DECRYPTION_KEY")
+            post_url = ModEncrypt.fndecript(getLocalData("datasourcename", "LOCAL"), "YOUR_DECRYPTION_KEY")
         End If
 
         classComunication.commonWebRequest("http://" & post_url & ":8482/WebReporter/catalog/masterImport", "GET", "")
@@ -404,7 +404,7 @@ Public Class classShow_Message
             Dim _license As New lic_info
             Dim postdata As String
             Call initializeConnectionObject(_solbenia_prductName)
-            conobj = New classConnection(CStr(getLocalData("DBName", "LOCAL")))
+            conobj = New classConnection(getLocalData("DBName", "LOCAL"))
 
             Dim reqUrl As String = serverpath & "/license_module/callback_service.php"
 
@@ -444,16 +444,16 @@ Public Class classShow_Message
     Private Sub InvokeHQDownload(ByVal _info As String)
 
         Call initializeConnectionObject(_solbenia_prductName)
-        conobj = New classConnection(CStr(getLocalData("DBName", "LOCAL")))
+        conobj = New classConnection(getLocalData("DBName", "LOCAL"))
         Dim post_url As String
         Dim serverconnection As String
 
-        serverconnection = ModEncrypt.fndecript(CStr(getLocalData("instype", "LOCAL")), "YOUR_DECRYPTION_KEY")
+        serverconnection = ModEncrypt.fndecript(getLocalData("instype", "LOCAL"), "YOUR_DECRYPTION_KEY")
         ' This uses the same host choice as InitWebReporterService.
         If serverconnection = "SERVER" Then
             post_url = "localhost"
         Else
-            post_url = ModEncrypt.fndecript(CStr(getLocalData("datasourcename", "LOCAL")), "YOUR_DECRYPTION_KEY")
+            post_url = ModEncrypt.fndecript(getLocalData("datasourcename", "LOCAL"), "YOUR_DECRYPTION_KEY")
         End If
 
         classComunication.commonWebRequest("http://" & post_url & ":6565/NetTrade/req/downloadFiles", "GET", "")
@@ -467,7 +467,7 @@ Public Class classShow_Message
         Dim mobile_no As String = CStr(jobject("msisdn"))
 
         Call initializeConnectionObject(_solbenia_prductName)
-        conobj = New classConnection(CStr(getLocalData("DBName", "LOCAL")))
+        conobj = New classConnection(getLocalData("DBName", "LOCAL"))
 
         Try
             ' Only transactions already queued locally are completed. Unknown ids are logged and
@@ -490,7 +490,7 @@ Public Class classShow_Message
 
 
         Call initializeConnectionObject(_solbenia_prductName)
-        conobj = New classConnection(CStr(getLocalData("DBName", "LOCAL")))
+        conobj = New classConnection(getLocalData("DBName", "LOCAL"))
 
         Try
             ' The row is matched where UTD_POS_TXNID equals the pushed id, and that same id is
@@ -510,7 +510,7 @@ Public Class classShow_Message
         Dim desc As String = CStr(jobject("transaction_desc"))
         Dim status As String = CStr(jobject("txn_status"))
         Call initializeConnectionObject(_solbenia_prductName)
-        conobj = New classConnection(CStr(getLocalData("DBName", "LOCAL")))
+        conobj = New classConnection(getLocalData("DBName", "LOCAL"))
 
         Try
             ' Only existing transaction codes are updated. Unknown ids are logged.

@@ -30,7 +30,7 @@ Public NotInheritable Class MessageListener
 
             ' Any GFTSERVER value that does not contain the live host, including an empty one,
             ' selects the QA broker.
-            If Convert.ToString(common_connection.getLocalData("GFTSERVER", "LOCAL")).ToLower().Contains("central.vendor.example") Then
+            If common_connection.getLocalData("GFTSERVER", "LOCAL").ToLower().Contains("central.vendor.example") Then
                 _serverName = live_serverName
                 _serverPassword = live_serverPassword
                 log.Info("Environment : live")
@@ -358,7 +358,7 @@ Public NotInheritable Class MessageListener
                     Dim str As String() = System.Text.RegularExpressions.Regex.Split(_routerkey, spliter)
 
                     For Each s As String In str
-                        If s.ToString.Trim <> "" Then
+                        If s.Trim <> "" Then
                             rolename = s
                             Dim userTable As New DataTable
                             userTable = localCon.GetDataTable("select rem_emp_id from rsm_employee_master where rem_role_id in(select rrm_role_id from rsm_role_master  where rrm_role_name ='" & SqlText(rolename) & "')", Nothing)
@@ -375,7 +375,7 @@ Public NotInheritable Class MessageListener
                     Dim str As String() = System.Text.RegularExpressions.Regex.Split(_routerkey, spliter)
 
                     For Each s As String In str
-                        If s.ToString.Trim <> "" Then
+                        If s.Trim <> "" Then
                             username = s
                             Dim userTable As New DataTable
                             userTable = localCon.GetDataTable("select rem_emp_id from rsm_employee_master where REM_EMP_USERID='" & SqlText(username) & "'", Nothing)

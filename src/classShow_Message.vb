@@ -24,45 +24,45 @@ Public Class classShow_Message
     Private Sub PendingMessages()
         Try
             Dim dt As New DataTable
-            Dim temp As String
-            Dim temp2 As String
+            Dim _optionalShow As String
+            Dim _isMandatory As String
             If _solbenia_prductName.ToUpper = "DE" Then
                 dt = conobj.GetDataTable("SELECT PNL_TYPE,PNL_MESSAGE,PNL_TITLE,PNLU_ID,PNL_OTHERS,PNL_CONTENT_TYPE FROM PUSH_NOTIFY_LIST INNER JOIN PUSH_NOTIFY_LIST_USERWISE ON  PNL_ID = PNLU_PNL_ID WHERE PNLU_SHOWN_STS='N' AND PNLU_USERID=  1 ", Nothing)
             Else
                 dt = conobj.GetDataTable("SELECT PNL_TYPE,PNL_MESSAGE,PNL_TITLE,PNLU_ID,PNL_OTHERS,PNL_CONTENT_TYPE,pnl_isMandatory FROM PUSH_NOTIFY_LIST INNER JOIN PUSH_NOTIFY_LIST_USERWISE ON  PNL_ID = PNLU_PNL_ID WHERE PNLU_SHOWN_STS='N' AND PNLU_USERID=  ( select top 1 CULI_USER_ID from CURRENT_USER_LOGIN_INFO inner join med_local_system on CULI_COUNTER_CODE = mls_ctr_code) ", Nothing)
             End If
-            temp = ""
-            temp2 = ""
-            ' A failure anywhere in this block is swallowed and leaves temp or temp2 as set so
-            ' far. The DE query does not select pnl_isMandatory, so for DE the lookup fails and
-            ' temp2 stays empty.
+            _optionalShow = ""
+            _isMandatory = ""
+            ' A failure anywhere in this block is swallowed and leaves _optionalShow or _isMandatory
+            ' as set so far. The DE query does not select pnl_isMandatory, so for DE the lookup
+            ' fails and _isMandatory stays empty.
             Try
-                temp = CStr(conobj.GetValueFromTbl("select rem_notify_enbsts from rsm_employee_master where rem_emp_id = 1", True, Nothing, 30))
-                ' temp2 ends up holding the flag of the last row that has a non-null
+                _optionalShow = CStr(conobj.GetValueFromTbl("select rem_notify_enbsts from rsm_employee_master where rem_emp_id = 1", True, Nothing, 30))
+                ' _isMandatory ends up holding the flag of the last row that has a non-null
                 ' pnl_isMandatory, not a per-row value.
                 For Each row_Pending As DataRow In dt.Rows
                     If row_Pending("pnl_isMandatory") <> Nothing Then
-                        temp2 = row_Pending("pnl_isMandatory").ToString()
+                        _isMandatory = row_Pending("pnl_isMandatory").ToString()
                     End If
                 Next
             Catch ex As Exception
 
             End Try
             ' A missing employee setting counts as "Y", which means show.
-            If temp = Nothing Or temp = "" Then
-                temp = "Y"
-                log.Info("optional show nothing " & temp)
+            If _optionalShow = Nothing Or _optionalShow = "" Then
+                _optionalShow = "Y"
+                log.Info("optional show nothing " & _optionalShow)
             End If
             ' A missing mandatory flag also counts as "Y", so rows are blocked only when both
             ' values are explicitly "N".
-            If temp2 = Nothing Or temp2 = "" Then
-                log.Info("isMandatory is nothing. " & temp2)
-                temp2 = "Y"
+            If _isMandatory = Nothing Or _isMandatory = "" Then
+                log.Info("isMandatory is nothing. " & _isMandatory)
+                _isMandatory = "Y"
             End If
-            log.Info("isMandatory " & temp2 & " optionalShow " & temp)
+            log.Info("isMandatory " & _isMandatory & " optionalShow " & _optionalShow)
             ' When blocked, rows are only marked as shown. performAction is skipped, so payment
             ' and sync requests in these rows never run.
-            If temp.ToUpper = "N" And temp2.ToUpper = "N" Then
+            If _optionalShow.ToUpper = "N" And _isMandatory.ToUpper = "N" Then
                 For row_count As Integer = 0 To dt.Rows.Count - 1
                     conobj.ExecuteQry("UPDATE PUSH_NOTIFY_LIST_USERWISE SET PNLU_SHOWN_STS='Y' WHERE PNLU_ID = " & dt.Rows(row_count)("PNLU_ID"), True, Nothing, 30000)
                 Next
@@ -277,10 +277,10 @@ Public Class classShow_Message
 
             postdata = New JObject(New JProperty("purpose", "connectplusToken"), New JProperty("idendity", _license.identity), New JProperty("eidendity", _license.eidentity)).ToString
 
-            Dim XMLResp = classComunication.connectWebRequest(reqUrl, "POST", postdata, "")
+            Dim JSONResp = classComunication.connectWebRequest(reqUrl, "POST", postdata, "")
 
-            If XMLResp.Key.StatusCode = Net.HttpStatusCode.OK Then
-                Dim daemonResult As String = XMLResp.Value.ReadToEnd()
+            If JSONResp.Key.StatusCode = Net.HttpStatusCode.OK Then
+                Dim daemonResult As String = JSONResp.Value.ReadToEnd()
                 Dim responseJson As JObject
                 responseJson = JObject.Parse(daemonResult)
 
@@ -410,10 +410,10 @@ Public Class classShow_Message
 
             postdata = New JObject(New JProperty("purpose", "getAlertDetail"), New JProperty("idendity", _license.identity), New JProperty("eidendity", _license.eidentity)).ToString
 
-            Dim XMLResp = classComunication.connectWebRequest(reqUrl, "POST", postdata, "")
+            Dim JSONResp = classComunication.connectWebRequest(reqUrl, "POST", postdata, "")
 
-            If XMLResp.Key.StatusCode = Net.HttpStatusCode.OK Then
-                Dim daemonResult As String = XMLResp.Value.ReadToEnd()
+            If JSONResp.Key.StatusCode = Net.HttpStatusCode.OK Then
+                Dim daemonResult As String = JSONResp.Value.ReadToEnd()
                 Dim responseJson As JObject
                 responseJson = JObject.Parse(daemonResult)
 

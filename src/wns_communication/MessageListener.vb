@@ -285,7 +285,7 @@ Public NotInheritable Class MessageListener
         Return value.Replace("'", "''")
     End Function
 
-    Private Shared Function insert_received_msg(_msg As String, _rkey As String)
+    Private Shared Sub insert_received_msg(_msg As String, _rkey As String)
         Dim insert_pnl_QRY As String = ""
         Dim localCon As classConnection
         Try
@@ -302,24 +302,24 @@ Public NotInheritable Class MessageListener
             ' below throws, so the message is logged and not stored. If it is another JSON type,
             ' DirectCast throws.
             Dim _other_data_class As Newtonsoft.Json.Linq.JObject = DirectCast(j("other_data"), Newtonsoft.Json.Linq.JObject)
-            Dim _isMandatoy As String
+            Dim _isMandatory As String
 
             Try
 
 
                 ' A missing show_msg makes j("show_msg") Nothing, so this throws and the catch
                 ' defaults to "Y". Only "false", in any case, gives "N".
-                _isMandatoy = If(j("show_msg").ToString.ToLower = "false", "N", "Y")
+                _isMandatory = If(j("show_msg").ToString.ToLower = "false", "N", "Y")
             Catch ex As Exception
-                _isMandatoy = "Y" ' default value
+                _isMandatory = "Y" ' default value
             End Try
-            log.Info("_isMandatoy " & _isMandatoy)
+            log.Info("_isMandatoy " & _isMandatory)
 
             ' notification_id is the duplicate check. A repeated id is not inserted or distributed
             ' again, but the display step below still runs.
             If localCon.GetValueFromTbl("Select count(*) from PUSH_NOTIFY_LIST where PNL_serial =" & _notification_id, True, Nothing, 30) = 0 Then
 
-                insert_pnl_QRY = "insert into PUSH_NOTIFY_LIST (pnl_type,pnl_title,pnl_message,pnl_content_type,pnl_routing_key,PNL_MANIPULATE_STATE,PNL_serial,PNL_OTHERS,pnl_isMandatory) values('" & SqlText(_type) & "','" & SqlText(_title) & "','" & SqlText(_body) & "','" & SqlText(_content_type) & "','" & SqlText(_rkey) & "','N','" & _notification_id & "','" & SqlText(_other_data_class.ToString()) & "','" & _isMandatoy.ToString & "')"
+                insert_pnl_QRY = "insert into PUSH_NOTIFY_LIST (pnl_type,pnl_title,pnl_message,pnl_content_type,pnl_routing_key,PNL_MANIPULATE_STATE,PNL_serial,PNL_OTHERS,pnl_isMandatory) values('" & SqlText(_type) & "','" & SqlText(_title) & "','" & SqlText(_body) & "','" & SqlText(_content_type) & "','" & SqlText(_rkey) & "','N','" & _notification_id & "','" & SqlText(_other_data_class.ToString()) & "','" & _isMandatory & "')"
 
                 localCon.ExecuteQry(insert_pnl_QRY, True, Nothing, 30000)
 
@@ -333,12 +333,12 @@ Public NotInheritable Class MessageListener
         Catch ex As Exception
             log.Error(ex.Message)
         End Try
-    End Function
+    End Sub
 
     Public Shared Sub manipulateMsg()
         Dim notifyTable As New DataTable
         Try
-            Dim insert_QRY As String
+            Dim update_QRY As String
             common_connection.initializeConnectionObject(_solbenia_prductName)
             Dim localCon As New classConnection(common_connection.getLocalData("DBName", "LOCAL"))
 
@@ -396,8 +396,8 @@ Public NotInheritable Class MessageListener
                     Next
                 End If
 
-                insert_QRY = "update PUSH_NOTIFY_LIST set PNL_MANIPULATE_STATE='Y' where PNL_ID='" & notifyTable.Rows(i)("PNL_ID") & "'"
-                localCon.ExecuteQry(insert_QRY, True, Nothing, 30000)
+                update_QRY = "update PUSH_NOTIFY_LIST set PNL_MANIPULATE_STATE='Y' where PNL_ID='" & notifyTable.Rows(i)("PNL_ID") & "'"
+                localCon.ExecuteQry(update_QRY, True, Nothing, 30000)
 
             Next
 

@@ -107,10 +107,9 @@ Public NotInheritable Class MessageListener
 
     Public Shared Sub [Stop]()
         Try
-            ' 200 is the AMQP reply-success code. If closing the channel fails, for example
-            ' because it was never opened, the error is logged and the connection is still
-            ' closed.
-            _channel.Close(200, "Goodbye")
+            ' If closing the channel fails, for example because it was never opened, the error is
+            ' logged and the connection is still closed.
+            _channel.Close(Constants.ReplySuccess, "Goodbye")
         Catch ex As Exception
             log.Error(ex.Message)
         End Try

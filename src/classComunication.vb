@@ -48,19 +48,12 @@ Public Class classComunication
 
             _response = DirectCast(req.GetResponse, System.Net.HttpWebResponse)
             Dim str_reader As New System.IO.StreamReader(_response.GetResponseStream)
-            Dim return_Result As New KeyValuePair(Of Object, StreamReader)(_response, str_reader)
-            Return return_Result
+            Return New KeyValuePair(Of Object, StreamReader)(_response, str_reader)
         Catch ex As Exception
             log.Error(ex.Message)
             ' An error status comes as a WebException that holds the response; closing it frees
             ' the connection for later requests to the host.
             TryCast(ex, System.Net.WebException)?.Response?.Close()
-
-        Finally
-            req = Nothing
-            _response = Nothing
-            datastream = Nothing
-            encoding = Nothing
         End Try
 
 
@@ -100,19 +93,12 @@ Public Class classComunication
 
             _response = DirectCast(req.GetResponse, System.Net.HttpWebResponse)
             Dim str_reader As New System.IO.StreamReader(_response.GetResponseStream)
-            Dim return_Result As New KeyValuePair(Of Object, StreamReader)(_response, str_reader)
-            Return return_Result
+            Return New KeyValuePair(Of Object, StreamReader)(_response, str_reader)
         Catch ex As Exception
             log.Error(ex.Message)
             ' An error status comes as a WebException that holds the response; closing it frees
             ' the connection for later requests to the host.
             TryCast(ex, System.Net.WebException)?.Response?.Close()
-
-        Finally
-            req = Nothing
-            _response = Nothing
-            datastream = Nothing
-            encoding = Nothing
         End Try
 
 
